@@ -63,7 +63,7 @@ Public Class GenericDAP
             ' opened here.
             IDBConn = CType(Activator.CreateInstance(_ConnType(_Provider), Parameters), System.Data.IDbConnection)
         Catch ex As Exception
-            Throw New Exception(ex.Message)
+            Throw New Exception(ex.GetBaseException().Message)
         End Try
         Return IDBConn
     End Function
@@ -132,7 +132,17 @@ Public Class GenericDAP
             ' Parameters are added in the order AddParameter collected them. OLE DB and ODBC bind
             ' '?' placeholders by position, not by name.
             For Each ParamList In PrivateParameterList
-                Dim PrivateParameter As OleDbParameter = ConvertParameters((ParamList))
+                Dim PrivateParameter As IDbDataParameter
+                If _Provider = ProviderType.OLEDB Then
+                    PrivateParameter = ConvertParameters((ParamList))
+                Else
+                    PrivateParameter = IDBCmd.CreateParameter()
+                    ' SqlCommand and OdbcCommand take only their own parameters; they infer the type from the value.
+                    PrivateParameter.ParameterName = ParamList.ParameterName
+                    PrivateParameter.Value = ParamList.ParameterValue
+                    PrivateParameter.Size = ParamList.ParameterSize
+                    PrivateParameter.Direction = ParamList.ParameterDirectionUsed
+                End If
                 IDBCmd.Parameters.Add((PrivateParameter))
             Next
             ExecuteCommand = IDBCmd.ExecuteNonQuery
