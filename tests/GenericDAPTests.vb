@@ -1,11 +1,11 @@
 ' One test a job of JOBS.md through GenericDAP, over each provider that runs here, then the error paths.
 Public Class GenericDAPTests
-    Public Shared ReadOnly Providers As New TheoryData(Of GenericDAP.ProviderType) From {GenericDAP.ProviderType.ODBC}
+    Public Shared ReadOnly Providers As New TheoryData(Of GenericDAP.ProviderType) From {GenericDAP.ProviderType.OLEDB, GenericDAP.ProviderType.ODBC}
 
     ' A connection string for a fresh database, indexed by ProviderType.
     Shared Function ConnStr(provider As GenericDAP.ProviderType) As String
         Dim file = IO.Path.GetTempFileName()
-        Return {"", "", "Driver=SQLite3;Database=" & file}(provider)
+        Return {"", "Provider=SQLite;Data Source=" & file, "Driver=SQLite3;Database=" & file}(provider)
     End Function
 
     ' Connects, then makes table t with two rows: (1, Ann) and (2, Bob).
