@@ -1,11 +1,18 @@
 ' One test a job of JOBS.md through GenericDAP, over each provider that runs here, then the error paths.
 Public Class GenericDAPTests
-    Public Shared ReadOnly Providers As New TheoryData(Of GenericDAP.ProviderType) From {GenericDAP.ProviderType.OLEDB, GenericDAP.ProviderType.ODBC}
+    Implements IClassFixture(Of SqlServerFixture)
 
-    ' A connection string for a fresh database, indexed by ProviderType.
+    Public Shared ReadOnly Providers As New TheoryData(Of GenericDAP.ProviderType) From {GenericDAP.ProviderType.SQL, GenericDAP.ProviderType.OLEDB, GenericDAP.ProviderType.ODBC}
+    Private Shared Port As Integer
+
+    Public Sub New(server As SqlServerFixture)
+        Port = server.Port
+    End Sub
+
+    ' A connection string for a fresh database (for SQL, the stand-in's one database), indexed by ProviderType.
     Shared Function ConnStr(provider As GenericDAP.ProviderType) As String
         Dim file = IO.Path.GetTempFileName()
-        Return {"", "Provider=SQLite;Data Source=" & file, "Driver=SQLite3;Database=" & file}(provider)
+        Return {$"Server=127.0.0.1,{Port};User Id=sa;Password=x", "Provider=SQLite;Data Source=" & file, "Driver=SQLite3;Database=" & file}(provider)
     End Function
 
     ' Connects, then makes table t with two rows: (1, Ann) and (2, Bob).
