@@ -28,7 +28,9 @@ Module SqlServer
                     Case &H12 ' PRELOGIN: ENCRYPTION not supported, so the connection stays plain TCP
                         reply.Write(New Byte() {1, 0, 6, 0, 1, &HFF, 2})
                     Case &H10 ' LOGIN7: ENVCHANGE of the collation, LOGINACK of TDS 7.4
-                        reply.Write(New Byte() {&HE3, 8, 0, 7, 5, 9, 4, &HD0, 0, &H34, 0})
+                        reply.Write(New Byte() {&HE3, 8, 0, 7, 5})
+                        reply.Write(Collation)
+                        reply.Write(CByte(0))
                         reply.Write(New Byte() {&HAD, 10, 0, 1, &H74, 0, 0, 4, 0, 16, 0, 0, 0})
                         Done(reply, 0, 0)
                     Case 1, 3 ' SQL batch, RPC
