@@ -128,20 +128,20 @@ Public Class GenericDAP
             Dim IDBCmd As System.Data.IDbCommand = Nothing
             IDBCmd = CType(Activator.CreateInstance(_CmdType(_Provider), Parameters), System.Data.IDbCommand)
             'Setup parameters
-            Dim ParamList As Parameter
+            Dim QueuedParameter As Parameter
             ' Parameters are added in the order AddParameter collected them. OLE DB and ODBC bind
             ' '?' placeholders by position, not by name.
-            For Each ParamList In PrivateParameterList
+            For Each QueuedParameter In PrivateParameterList
                 Dim PrivateParameter As IDbDataParameter
                 If _Provider = ProviderType.OLEDB Then
-                    PrivateParameter = ConvertParameters((ParamList))
+                    PrivateParameter = ConvertParameters((QueuedParameter))
                 Else
                     PrivateParameter = IDBCmd.CreateParameter()
                     ' SqlCommand and OdbcCommand take only their own parameters; they infer the type from the value.
-                    PrivateParameter.ParameterName = ParamList.ParameterName
-                    PrivateParameter.Value = ParamList.ParameterValue
-                    PrivateParameter.Size = ParamList.ParameterSize
-                    PrivateParameter.Direction = ParamList.ParameterDirectionUsed
+                    PrivateParameter.ParameterName = QueuedParameter.ParameterName
+                    PrivateParameter.Value = QueuedParameter.ParameterValue
+                    PrivateParameter.Size = QueuedParameter.ParameterSize
+                    PrivateParameter.Direction = QueuedParameter.ParameterDirectionUsed
                 End If
                 IDBCmd.Parameters.Add((PrivateParameter))
             Next
