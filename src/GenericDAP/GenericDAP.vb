@@ -89,24 +89,20 @@ Public Class GenericDAP
         Try
             If IDBConn.State = ConnectionState.Closed Then IDBConn.Open()
             Dim Parameters() As Object = New Object() {Query, IDBConn}
-            Dim IDBCmd As System.Data.IDbCommand = Nothing
             ' The command gets none of the parameters collected by AddParameter.
-            IDBCmd = CType(Activator.CreateInstance(_CmdType(_Provider), Parameters), System.Data.IDbCommand)
-            GetCommand = IDBCmd
+            GetCommand = CType(Activator.CreateInstance(_CmdType(_Provider), Parameters), System.Data.IDbCommand)
         Catch ex As Exception
             Exit Function
         End Try
     End Function
 
     Public Function GetDataReader(ByVal Query As String) As System.Data.IDataReader Implements IGenericDAP.GetDataReader
-        Dim Parameters() As Object
         ' Any failure here also returns Nothing.
         Try
             If IDBConn.State = ConnectionState.Closed Then IDBConn.Open()
-            Parameters = New Object() {Query, IDBConn}
             Select Case _Provider
                 Case ProviderType.SQL
-                    Dim DR As System.Data.SqlClient.SqlDataReader = CType(GetCommand(Query).ExecuteReader, SqlDataReader)
+                    Dim DR As System.Data.SqlClient.SqlDataReader = GetCommand(Query).ExecuteReader
                     GetDataReader = DR
                 Case ProviderType.OLEDB
                     Dim DR As System.Data.OleDb.OleDbDataReader = GetCommand(Query).ExecuteReader
@@ -125,8 +121,7 @@ Public Class GenericDAP
         Try
             If IDBConn.State = ConnectionState.Closed Then IDBConn.Open()
             Dim Parameters() As Object = New Object() {Query, IDBConn}
-            Dim IDBCmd As System.Data.IDbCommand = Nothing
-            IDBCmd = CType(Activator.CreateInstance(_CmdType(_Provider), Parameters), System.Data.IDbCommand)
+            Dim IDBCmd As System.Data.IDbCommand = CType(Activator.CreateInstance(_CmdType(_Provider), Parameters), System.Data.IDbCommand)
             'Setup parameters
             Dim QueuedParameter As Parameter
             ' Parameters are added in the order AddParameter collected them. OLE DB and ODBC bind
@@ -134,7 +129,7 @@ Public Class GenericDAP
             For Each QueuedParameter In PrivateParameterList
                 Dim PrivateParameter As IDbDataParameter
                 If _Provider = ProviderType.OLEDB Then
-                    PrivateParameter = ConvertParameters((QueuedParameter))
+                    PrivateParameter = ConvertParameters(QueuedParameter)
                 Else
                     PrivateParameter = IDBCmd.CreateParameter()
                     ' SqlCommand and OdbcCommand take only their own parameters; they infer the type from the value.
@@ -143,7 +138,7 @@ Public Class GenericDAP
                     PrivateParameter.Size = QueuedParameter.ParameterSize
                     PrivateParameter.Direction = QueuedParameter.ParameterDirectionUsed
                 End If
-                IDBCmd.Parameters.Add((PrivateParameter))
+                IDBCmd.Parameters.Add(PrivateParameter)
             Next
             ExecuteCommand = IDBCmd.ExecuteNonQuery
         Catch ex As Exception
@@ -165,10 +160,8 @@ Public Class GenericDAP
         Try
             If IDBConn.State = ConnectionState.Closed Then IDBConn.Open()
             Dim Parameters() As Object = New Object() {Query, IDBConn}
-            Dim IDBdapter As System.Data.IDbDataAdapter = Nothing
             ' Unlike GetDataSet, this adapter is not stored in IDBAdapter.
-            IDBdapter = CType(Activator.CreateInstance(_AdapterType(_Provider), Parameters), System.Data.IDbDataAdapter)
-            GetDataAdapter = IDBdapter
+            GetDataAdapter = CType(Activator.CreateInstance(_AdapterType(_Provider), Parameters), System.Data.IDbDataAdapter)
         Catch ex As Exception
             Exit Function
         End Try
@@ -202,7 +195,7 @@ Public Class GenericDAP
         ' Stores the OleDbType number, for example 200 for VarChar rather than 0.
         ' ConvertParameters casts it back.
         PrivateParameter = New Parameter(ParameterName, Value, CType(TempOLEDBType, OLEDBDataType), Size, Direction)
-        PrivateParameterList.Add((PrivateParameter))
+        PrivateParameterList.Add(PrivateParameter)
     End Sub
 
 
