@@ -1,4 +1,4 @@
-' One test a job of JOBS.md through GenericDAP, over each provider that runs here, then the error paths.
+' One test for each job of GenericDAP, over each provider that runs here, then the error paths.
 Public Class GenericDAPTests
     Implements IClassFixture(Of SqlServerFixture)
 
